@@ -521,6 +521,34 @@ Partial Public Class Ribbon
         End Try
     End Function
 
+    ''' <summary>
+    ''' Brings the "Workbook\Sheet" of the tag to the front through ActivateSheet, then sets the
+    ''' sheet's cell of each filter name that is not empty to that filter's value. A workbook that
+    ''' is not open, or a sheet or cell that is not there, ends in the message.
+    ''' </summary>
+    Private Sub ShowWorksheet(ByVal strTag As String, ByVal strFilterName1 As String, ByVal strFilterValue1 As String, ByVal strFilterName2 As String, ByVal strFilterValue2 As String)
+        ' Activate worksheet from tag field and set its filters'
+        Dim strFolder As String = ""
+        Dim strWorkbook As String = ""
+        Dim strWorksheet As String = ""
+        Dim objApp As Microsoft.Office.Interop.Excel.Application = Nothing
+        Dim objWorksheet As Microsoft.Office.Interop.Excel.Worksheet = Nothing
+        Try
+            objApp = Globals.ThisWorkbook.Application
+            ParseTag(objApp, strTag, strFolder, strWorkbook, strWorksheet)
+            If strWorkbook.Length > 0 And strWorksheet.Length > 0 Then
+                ' Workbooks.Item and Sheets throw before any sheet changes when the workbook is
+                ' not open or has no such sheet.
+                objWorksheet = DirectCast(objApp.Workbooks.Item(strWorkbook).Sheets(strWorksheet), Microsoft.Office.Interop.Excel.Worksheet)
+                ActivateSheet(strTag)
+                If strFilterName1.Length > 0 Then objWorksheet.Range(strFilterName1).Value = strFilterValue1
+                If strFilterName2.Length > 0 Then objWorksheet.Range(strFilterName2).Value = strFilterValue2
+            End If
+        Catch ex As Exception
+            MsgBox("Failed to show worksheet.", MsgBoxStyle.Critical, "Error")
+        End Try
+    End Sub
+
 
     ''' <summary>
     ''' Builds a full path from the system folder returned by GetSystemFolder in BudgetLink.xls,
