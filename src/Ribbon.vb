@@ -719,7 +719,6 @@ Partial Public Class Ribbon
             If bolSuccess And objApp.Version >= "14.0" Then
                 ' Cannot activate ribbon tab at same time as sheet (1 second wait will do it)
                 ScheduleActivateTab(m_strScheduledTab)
-                m_strScheduledTab = ""
             Else
                 ActivateTab(m_strScheduledTab)
                 m_strScheduledTab = ""
