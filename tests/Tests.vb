@@ -24,9 +24,9 @@ Public Module Tests
                 objTest.Invoke(Nothing, Nothing)
                 intPassed += 1
                 objOut.WriteLine("PASS " & objTest.Name)
-            Catch ex As Reflection.TargetInvocationException
+            Catch ex As Exception
                 intFailed += 1
-                objOut.WriteLine("FAIL {0}: {1}{2}{3}", objTest.Name, ex.InnerException.Message, vbLf, m_objLog)
+                objOut.WriteLine("FAIL {0}: {1}{2}{3}", objTest.Name, If(ex.InnerException, ex).Message, vbLf, m_objLog)
             End Try
         Next
         Console.SetOut(objOut)
