@@ -850,23 +850,24 @@ Partial Public Class Ribbon
 
     ''' <summary>
     ''' After 250 ms, screen updating is switched off while the filtered sheet is shown, and the tab
-    ''' is then reselected through another delayed thread. Any exception is ignored, and screen
-    ''' updating is turned back on only when the steps before it succeed.
+    ''' is then reselected through another delayed thread. Any exception is ignored; the Finally
+    ''' turns screen updating back on whenever the application was obtained.
     ''' </summary>
     Private Sub DelayedShowReviewBudgetsThread()
         ' Defer ReviewBudgets call until later (useful for Ribbon calls as ensure'
+        Dim objApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Try
             Thread.Sleep(250)
             'here all data is accurate so now activate the sheet'
-            Dim objApp As Microsoft.Office.Interop.Excel.Application
             objApp = Globals.ThisWorkbook.Application
             objApp.ScreenUpdating = False
             ShowReviewBudgets(m_strScheduledReviewBudgetsParameters)
             m_strScheduledReviewBudgetsParameters = ""
             ScheduleActivateTab(m_strScheduledTab)
-            objApp.ScreenUpdating = True
         Catch ex As Exception
             ' Window is being forced to wrong sheet thus generating error messages'
+        Finally
+            If Not (objApp Is Nothing) Then objApp.ScreenUpdating = True
         End Try
     End Sub
 
