@@ -566,10 +566,10 @@ Partial Public Class Ribbon
             ' Add a final backslash (required scenario is command button in Setup workbook)'
             If strFolder.Substring(strFolder.Length - 1, 1) <> "\" Then strFolder = strFolder + "\"
             ' If backslash found then run file code (file name found)
-            Dim lngPos As Integer = strTag.LastIndexOf("\")
+            Dim intPos As Integer = strTag.LastIndexOf("\")
             ' A tag with no backslash, or with one only at index 0, opens nothing and shows no
             ' message.
-            If lngPos > 0 Then
+            If intPos > 0 Then
                 objProcess = New Process()
                 objProcess.StartInfo.FileName = strFolder + strTag
                 ' With default StartInfo on .NET Framework, Process.Start uses the shell, so a
@@ -883,14 +883,14 @@ Partial Public Class Ribbon
             ' Add a final backslash (required scenario is command button in Setup workbook)'
             If strFolder.Substring(strFolder.Length - 1, 1) <> "\" Then strFolder = strFolder + "\"
             ' Find final backslash (after workbook name)'
-            Dim lngPos As Long = strTag.LastIndexOf("\")
+            Dim intPos As Integer = strTag.LastIndexOf("\")
             ' If backslash found then extract workbook and worksheet from tag string'
-            If lngPos > 0 Then
+            If intPos > 0 Then
                 ' For example, "01. CaPS Budget Builder.xlsm\Review Budgets" gives the workbook
                 ' "01. CaPS Budget Builder.xlsm" and the sheet "Review Budgets"; splitting at the
                 ' last backslash keeps any earlier backslashes in the workbook part.
-                strWorkbook = strTag.Substring(0, CInt(lngPos))
-                strWorksheet = strTag.Substring(CInt(lngPos + 1))
+                strWorkbook = strTag.Substring(0, intPos)
+                strWorksheet = strTag.Substring(intPos + 1)
             Else
                 strWorkbook = ""
                 strWorksheet = ""
