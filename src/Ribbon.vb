@@ -482,16 +482,12 @@ Partial Public Class Ribbon
             ' a message.
             ParseTag(objApp, strTag, strFolder, strWorkbook, strWorksheet)
             If strWorkbook.Length > 0 And strWorksheet.Length > 0 Then
-                Try
-                    ' Workbooks.Item throws when the workbook is not open. The empty Finally lets
-                    ' the error reach the outer Catch, which shows the message, and the result
-                    ' stays False.
-                    objWorkbook = objApp.Workbooks.Item(strWorkbook)
-                Finally
-                End Try
+                ' Workbooks.Item throws when the workbook is not open; the Catch shows the message,
+                ' and the result stays False.
+                objWorkbook = objApp.Workbooks.Item(strWorkbook)
                 If Not (objWorkbook Is Nothing) Then
                     ' Sheets can return a chart sheet as well as a worksheet; a chart fails this
-                    ' cast and also ends in the outer Catch.
+                    ' cast and also ends in the Catch.
                     objWorksheet = DirectCast(objWorkbook.Sheets(strWorksheet), Microsoft.Office.Interop.Excel.Worksheet)
                 End If
 
@@ -825,7 +821,6 @@ Partial Public Class Ribbon
                 m_strScheduledMacro = ""
             End If
         Catch ex As Exception
-        Finally
         End Try
     End Sub
 
